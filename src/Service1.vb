@@ -65,7 +65,7 @@ Public Class Service1
 
     Private Sub InitializeComponents()
 
-        Dim xmlFile As String = AppDomain.CurrentDomain.BaseDirectory + "config.xml"
+        Dim xmlFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.xml")
         If Not File.Exists(xmlFile) Then
             End
         End If
@@ -106,7 +106,7 @@ Public Class Service1
     ''' </summary>
     Private Sub Timer1Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timer1.Elapsed
 
-        Dim xmlFile As String = AppDomain.CurrentDomain.BaseDirectory + "config.xml"
+        Dim xmlFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.xml")
         ' End stops the whole service process, not just this tick, when config.xml is absent from
         ' the executable's folder.
         If Not File.Exists(xmlFile) Then
