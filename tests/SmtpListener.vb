@@ -59,9 +59,7 @@ Public Class SmtpListener
     ' The mails received so far, after waiting up to 20 seconds for at least count of them.
     Public Function Received(ByVal count As Integer) As List(Of String)
         For i As Integer = 1 To 200
-            SyncLock mails
-                If mails.Count >= count Then Return New List(Of String)(mails)
-            End SyncLock
+            If mails.Count >= count Then Exit For
             Thread.Sleep(100)
         Next
         SyncLock mails
