@@ -42,7 +42,7 @@ Public Class SmtpListener
                 mail &= line & vbLf
                 If line = "DATA" Then
                     writer.WriteLine("354 end with .")
-                    Do Until line = "."
+                    Do Until line Is Nothing OrElse line = "."
                         line = reader.ReadLine()
                         mail &= line & vbLf
                     Loop
