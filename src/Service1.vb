@@ -79,7 +79,6 @@ Public Class Service1
         Dim root As XmlNode = xDocument.DocumentElement
 
         Dim startupNode As XmlNode = root.SelectSingleNode("startup")
-        Dim list As XmlNodeList = startupNode.SelectNodes("Email")
 
         Dim startinterval As XmlNode = startupNode.SelectSingleNode("Interval")
         interval = startinterval.Attributes.GetNamedItem("Period").Value
@@ -112,8 +111,6 @@ Public Class Service1
         If Not File.Exists(xmlFile) Then
             End
         End If
-
-        Dim dq As String = """"
 
 
         ' The machine name goes into the subject so that alerts from several hosts can be told
